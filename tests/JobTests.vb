@@ -24,7 +24,9 @@ Public Class JobTests
                 If answer <> "" Then Process.Start("xdotool", {"type", answer}).WaitForExit()
                 Process.Start("xdotool", "key Return").WaitForExit()
             Next
-            Assert.True(program.WaitForExit(60000))
+            Dim ended = program.WaitForExit(60000)
+            If Not ended Then program.Kill(True)
+            Assert.True(ended)
             Assert.Equal(0, program.ExitCode)
         End Using
     End Sub

@@ -20,7 +20,7 @@ Public Class JobTests
         Using program = Process.Start(New ProcessStartInfo("faketime", $"""{today}"" mono ""{Exe}"" {args}") With {.WorkingDirectory = folder})
             For Each answer In If(answers, {})
                 Threading.Thread.Sleep(1500)
-                Process.Start("xdotool", "search --sync --onlyvisible --name ^TorleLor$").WaitForExit()
+                Process.Start("timeout", "30 xdotool search --sync --onlyvisible --name ^TorleLor$").WaitForExit()
                 If answer <> "" Then Process.Start("xdotool", {"type", answer}).WaitForExit()
                 Process.Start("xdotool", "key Return").WaitForExit()
             Next

@@ -70,8 +70,7 @@ Module Program
                 w.Flush()
                 Send(stream, reply.ToArray(), packetSize)
             Loop
-        Catch ex As EndOfStreamException
-        Catch ex As IOException
+        Catch ex As IOException ' the client left
         End Try
         client.Close()
     End Sub

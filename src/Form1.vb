@@ -69,9 +69,10 @@ Public Class Form1
                 sep = ""
                 builder = New System.Text.StringBuilder
                 For Each col As DataColumn In table.Columns
-                    ' Every value is wrapped in double quotes. Under fr-FR a decimal such as 1,5
-                    ' contains the "," separator, and the quotes keep it in one field.
-                    builder.Append(sep).Append("""" & row(col.ColumnName) & """")
+                    ' Every value is wrapped in double quotes, and a double quote inside it is doubled.
+                    ' Under fr-FR a decimal such as 1,5 contains the "," separator, and the quotes keep
+                    ' it in one field.
+                    builder.Append(sep).Append("""" & Replace(row(col.ColumnName) & "", """", """""") & """")
                     sep = sepChar
                 Next
                 writer.WriteLine(builder.ToString())

@@ -50,7 +50,8 @@ Public Class JobTests
         Assert.Equal({"SCSM120261214SF.csv", "SCSM120261214SM.csv", "PCSM120261214S.csv", "DCSM120261214SD.csv"}, csv.Keys)
         Assert.Equal("SALE_DATE,CUST_CODE,ITEM,QTY" & vbLf & """14/12/2026"",""MST"",""Coil W one"",""1,5""" & vbLf, csv("SCSM120261214SF.csv"))
         Assert.Equal("TRADE_DATE,MAKER_CODE,MATERIAL,AMOUNT" & vbLf & """14/12/2026"",""MST"",""Steel W one"",""1250,75""" & vbLf, csv("SCSM120261214SM.csv"))
-        Assert.Equal("PROCESS_DATE,BROKER,COMMISSION" & vbLf & """14/12/2026"",""Broker W one"",""15,5""" & vbLf, csv("DCSM120261214SD.csv"))
+        ' A double quote inside a value is doubled.
+        Assert.Equal("PROCESS_DATE,BROKER,COMMISSION" & vbLf & """14/12/2026"",""Broker """"W"""" one"",""15,5""" & vbLf, csv("DCSM120261214SD.csv"))
         ' The matching status holds only the rows filled for the new number, after the clear step removed
         ' the rows left behind for it.
         Assert.Matches("^SEQ_NO,CUT_DATE,BRANCH,CONTRACT,WEIGHT,USER_ID\n""\d+"",""14/12/2026"",""1"",""K-W-101"",""12,5"",""SYSTEM""\n$", csv("PCSM120261214S.csv"))

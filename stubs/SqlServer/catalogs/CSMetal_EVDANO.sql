@@ -6,5 +6,5 @@ INSERT INTO CSR034 VALUES ('1', 'MST', '2026-12-14', 'Steel W one', 1250.75), ('
   ('1', 'MST', '2026-12-13', 'Zinc W one', 310), ('2', 'MST', '2026-12-13', 'Zinc W two', 42.125);
 INSERT INTO CSR038 VALUES ('1', '2026-12-14', 'K-W-101', 12.5), ('2', '2026-12-14', 'K-W-201', 7.75),
   ('1', '2026-12-13', 'K-W-102', 8), ('2', '2026-12-13', 'K-W-202', 9.5);
-INSERT INTO CSR08L VALUES ('1', '2026-12-14', 'Broker W one', 15.5), ('2', '2026-12-14', 'Broker W two', 20.25),
+INSERT INTO CSR08L VALUES ('1', '2026-12-14', 'Broker "W" one', 15.5), ('2', '2026-12-14', 'Broker W two', 20.25),
   ('1', '2026-12-13', 'Broker W three', 11), ('2', '2026-12-13', 'Broker W four', 0.5);

@@ -336,13 +336,14 @@ Public Class Form1
         End If
 
         ' Up to five connect attempts are made, one right after another with no delay between
-        ' them.
+        ' them. The error of the fifth ends the run.
         Dim trycount As Integer = 5
         While trycount > 0
             Try
                 FtpConnection1.Connect()
             Catch ex As Exception
                 trycount -= 1
+                If trycount = 0 Then Throw
                 Continue While
             End Try
             Exit While

@@ -64,11 +64,11 @@ Partial Class Form1
         '
         Me.FtpConnection1.EventsEnabled = True
         Me.FtpConnection1.ParentControl = Nothing
-        Me.FtpConnection1.Password = "<ftp-password>"
+        Me.FtpConnection1.Password = Configuration.ConfigurationManager.AppSettings("FtpPassword")
         Me.FtpConnection1.ServerAddress = "www.vendor.example"
         Me.FtpConnection1.TransferNotifyInterval = CType(4096, Long)
         Me.FtpConnection1.UseGuiThreadIfAvailable = True
-        Me.FtpConnection1.UserName = "ftpuser"
+        Me.FtpConnection1.UserName = Configuration.ConfigurationManager.AppSettings("FtpUserName")
         '
         'Form1
         '

@@ -4,8 +4,8 @@ Imports System.IO
 Imports Ionic.Zip
 Imports EnterpriseDT.Net.Ftp
 Public Class Form1
-    Dim CFUser As String = "csmuser"
-    Dim CFPasswd As String = "<db-password>"
+    Dim CFUser As String = Configuration.ConfigurationManager.AppSettings("CFUser")
+    Dim CFPasswd As String = Configuration.ConfigurationManager.AppSettings("CFPasswd")
 
     Dim sqlconn_A As New SqlConnection
     Dim sqlconn_B As New SqlConnection

@@ -108,7 +108,7 @@ Public Class Form1
             ' The file name is a prefix, then NameDate, then Suffix, then a report letter, as in
             ' SCSM1<NameDate>AF.csv. Reports 1 and 2 share the SCSM1 prefix and differ only by F
             ' or M. These names must match the entries added to the zip in DoWork.
-            DataTable2CSV(SCSM0DataTable, "C:\TELVOTRA_TEMP\SCSM1" & NameDate & Suffix & "F.csv", ",")
+            DataTable2CSV(SCSM0DataTable, TEMP_PATH & "SCSM1" & NameDate & Suffix & "F.csv", ",")
             ' Progress for one branch moves through Base + Increase × 1/4, 1/2, 3/4 and 1. With
             ' Base 30 and Increase 30 that is 37.5, 45, 52.5 and 60. The Double is rounded to
             ' Integer, half to even, giving 38, 45, 52 and 60.
@@ -130,7 +130,7 @@ Public Class Form1
 
             Dim SCSM1DataTable As New DataTable
             SCSM1Adapter.Fill(SCSM1DataTable)
-            DataTable2CSV(SCSM1DataTable, "C:\TELVOTRA_TEMP\SCSM1" & NameDate & Suffix & "M.csv", ",")
+            DataTable2CSV(SCSM1DataTable, TEMP_PATH & "SCSM1" & NameDate & Suffix & "M.csv", ",")
             BackgroundWorker1.ReportProgress(BaseProgress + (IncreseProgress / 2))
 
             'Get CutDateSeq
@@ -168,7 +168,7 @@ Public Class Form1
 
             Dim PCSM1DataTable As New DataTable
             PCSM1Adapter.Fill(PCSM1DataTable)
-            DataTable2CSV(PCSM1DataTable, "C:\TELVOTRA_TEMP\PCSM1" & NameDate & Suffix & ".csv", ",")
+            DataTable2CSV(PCSM1DataTable, TEMP_PATH & "PCSM1" & NameDate & Suffix & ".csv", ",")
             BackgroundWorker1.ReportProgress(BaseProgress + (IncreseProgress / 4 * 3))
 
             'Report 4 : Broker Commission Payable
@@ -183,7 +183,7 @@ Public Class Form1
 
             Dim DCSM1DataTable As New DataTable
             DCSM1Adapter.Fill(DCSM1DataTable)
-            DataTable2CSV(DCSM1DataTable, "C:\TELVOTRA_TEMP\DCSM1" & NameDate & Suffix & "D.csv", ",")
+            DataTable2CSV(DCSM1DataTable, TEMP_PATH & "DCSM1" & NameDate & Suffix & "D.csv", ",")
 
             BackgroundWorker1.ReportProgress(BaseProgress + (IncreseProgress))
         Else
@@ -309,28 +309,28 @@ Public Class Form1
             Using zip1 As ZipFile = New ZipFile()
                 ' The "\" directory puts each CSV at the root of the archive, not under its local
                 ' folder.
-                zip1.AddFile("C:\TELVOTRA_TEMP\SCSM1" & NameDate & "SF.csv", "\")
-                zip1.AddFile("C:\TELVOTRA_TEMP\SCSM1" & NameDate & "SM.csv", "\")
-                zip1.AddFile("C:\TELVOTRA_TEMP\PCSM1" & NameDate & "S.csv", "\")
-                zip1.AddFile("C:\TELVOTRA_TEMP\DCSM1" & NameDate & "SD.csv", "\")
+                zip1.AddFile(TEMP_PATH & "SCSM1" & NameDate & "SF.csv", "\")
+                zip1.AddFile(TEMP_PATH & "SCSM1" & NameDate & "SM.csv", "\")
+                zip1.AddFile(TEMP_PATH & "PCSM1" & NameDate & "S.csv", "\")
+                zip1.AddFile(TEMP_PATH & "DCSM1" & NameDate & "SD.csv", "\")
                 zip1.Save(ZipFileName)
             End Using
         Else
             ZipFileName = TEMP_PATH & NameDate & "-CSM1.zip"
             ClZipFileName = NameDate & "-CSM1.zip"
             Using zip1 As ZipFile = New ZipFile()
-                zip1.AddFile("C:\TELVOTRA_TEMP\SCSM1" & NameDate & "AF.csv", "\")
-                zip1.AddFile("C:\TELVOTRA_TEMP\SCSM1" & NameDate & "AM.csv", "\")
-                zip1.AddFile("C:\TELVOTRA_TEMP\PCSM1" & NameDate & "A.csv", "\")
-                zip1.AddFile("C:\TELVOTRA_TEMP\DCSM1" & NameDate & "AD.csv", "\")
-                zip1.AddFile("C:\TELVOTRA_TEMP\SCSM1" & NameDate & "BF.csv", "\")
-                zip1.AddFile("C:\TELVOTRA_TEMP\SCSM1" & NameDate & "BM.csv", "\")
-                zip1.AddFile("C:\TELVOTRA_TEMP\PCSM1" & NameDate & "B.csv", "\")
-                zip1.AddFile("C:\TELVOTRA_TEMP\DCSM1" & NameDate & "BD.csv", "\")
-                zip1.AddFile("C:\TELVOTRA_TEMP\SCSM1" & NameDate & "CF.csv", "\")
-                zip1.AddFile("C:\TELVOTRA_TEMP\SCSM1" & NameDate & "CM.csv", "\")
-                zip1.AddFile("C:\TELVOTRA_TEMP\PCSM1" & NameDate & "C.csv", "\")
-                zip1.AddFile("C:\TELVOTRA_TEMP\DCSM1" & NameDate & "CD.csv", "\")
+                zip1.AddFile(TEMP_PATH & "SCSM1" & NameDate & "AF.csv", "\")
+                zip1.AddFile(TEMP_PATH & "SCSM1" & NameDate & "AM.csv", "\")
+                zip1.AddFile(TEMP_PATH & "PCSM1" & NameDate & "A.csv", "\")
+                zip1.AddFile(TEMP_PATH & "DCSM1" & NameDate & "AD.csv", "\")
+                zip1.AddFile(TEMP_PATH & "SCSM1" & NameDate & "BF.csv", "\")
+                zip1.AddFile(TEMP_PATH & "SCSM1" & NameDate & "BM.csv", "\")
+                zip1.AddFile(TEMP_PATH & "PCSM1" & NameDate & "B.csv", "\")
+                zip1.AddFile(TEMP_PATH & "DCSM1" & NameDate & "BD.csv", "\")
+                zip1.AddFile(TEMP_PATH & "SCSM1" & NameDate & "CF.csv", "\")
+                zip1.AddFile(TEMP_PATH & "SCSM1" & NameDate & "CM.csv", "\")
+                zip1.AddFile(TEMP_PATH & "PCSM1" & NameDate & "C.csv", "\")
+                zip1.AddFile(TEMP_PATH & "DCSM1" & NameDate & "CD.csv", "\")
                 zip1.Save(ZipFileName)
             End Using
         End If
